@@ -4,7 +4,7 @@
 ''' fields, and Agregar, Guardar and Eliminar write the fields back to the server.
 ''' </summary>
 Public Class clsTablaTABSU
-    Private lcl_ConnectionString As String = "uid=usr_tienda;pwd=<PASSWORD>;database=rd083bd02;language=Español;network=DBMSSOCN;address=db.example,8058"
+    Private lcl_ConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("clsTablaTABSU").ConnectionString
     Private lcl_Tabla As String = "TABSU"
     Private lcl_DireccionDatos As String = ""
     Private lcl_ParametrosConexion As String
