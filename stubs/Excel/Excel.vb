@@ -104,7 +104,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly Application As Application
         Public ReadOnly Property Sheets As Sheets
         Friend HojaActiva As Worksheet
-        Friend CantidadCreadas As Integer
 
         Public ReadOnly Property ActiveSheet As Object
             Get
@@ -129,6 +128,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Sheets
         Private ReadOnly lcl_Workbook As Workbook
         Friend ReadOnly Items As New List(Of Worksheet)
+        Private lcl_Creadas As Integer
 
         Friend Sub New(ByVal oWorkbook As Workbook)
             lcl_Workbook = oWorkbook
@@ -136,8 +136,8 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Inserts a new sheet before the active one and makes it active.</summary>
         Public Function Add() As Worksheet
-            lcl_Workbook.CantidadCreadas += 1
-            Dim oHoja As New Worksheet(lcl_Workbook, "Hoja" & lcl_Workbook.CantidadCreadas)
+            lcl_Creadas += 1
+            Dim oHoja As New Worksheet(lcl_Workbook, "Hoja" & lcl_Creadas)
             Dim iPosicion As Integer = Items.IndexOf(lcl_Workbook.HojaActiva)
             Items.Insert(Math.Max(iPosicion, 0), oHoja)
             lcl_Workbook.HojaActiva = oHoja
