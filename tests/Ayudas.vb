@@ -74,16 +74,17 @@ Public Class Sesion
             Sub()
                 Dim oConsola As IO.TextWriter = Console.Out
                 Dim oSalida As New IO.StringWriter
-                Console.SetOut(oSalida)
-                Dim oReloj As New System.Windows.Forms.Timer With {.Interval = 50}
-                AddHandler oReloj.Tick, AddressOf CierraMensajes
-                oReloj.Start()
+                Dim oReloj As System.Windows.Forms.Timer = Nothing
                 Try
+                    Console.SetOut(oSalida)
+                    oReloj = New System.Windows.Forms.Timer With {.Interval = 50}
+                    AddHandler oReloj.Tick, AddressOf CierraMensajes
+                    oReloj.Start()
                     Pasos()
                 Catch ex As Exception
                     oError = ex
                 Finally
-                    oReloj.Dispose()
+                    If oReloj IsNot Nothing Then oReloj.Dispose()
                     Console.SetOut(oConsola)
                     Salida = oSalida.ToString()
                 End Try

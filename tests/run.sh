@@ -1,15 +1,16 @@
 #!/usr/bin/env bash
 # Builds and runs the tests with what they need: MariaDB and the SQL Server stand-in
-# (stubs/SqlServer/start.sh), and an X display (Xvfb on :99 when DISPLAY is not set).
+# (stubs/SqlServer/start.sh), and an X display (a new Xvfb when DISPLAY is not set).
 set -euo pipefail
 top=$(cd "$(dirname "$0")/.." && pwd)
 bash "$top/stubs/SqlServer/start.sh"
 if [ -z "${DISPLAY:-}" ]; then
-  export DISPLAY=:99
-  if [ ! -e /tmp/.X11-unix/X99 ]; then
-    Xvfb :99 -screen 0 1024x768x24 >/dev/null 2>&1 &
-    for _ in $(seq 50); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
-  fi
+  # Xvfb picks a free display itself, so a stale socket of another one is no matter.
+  display=$(mktemp)
+  Xvfb -displayfd 3 -screen 0 1024x768x24 3>"$display" >/dev/null 2>&1 &
+  for _ in $(seq 100); do [ -s "$display" ] && break; sleep 0.2; done
+  [ -s "$display" ] || { echo "Xvfb did not start" >&2; exit 1; }
+  export DISPLAY=:$(cat "$display")
 fi
 log=$(mktemp)
 status=0
