@@ -75,14 +75,12 @@ Public Class clsTablaTABSU
     End Sub
 
     ''' <summary>
-    ''' The fields are reloaded from the current row before Datos is cleared. Afterwards Count is 0
-    ''' until RecargaDatosTabla or a SELECT through EjecutaQry refills it.
+    ''' The fields are reloaded from the current row; Datos keeps its rows.
     ''' </summary>
     Public Sub Cancelar()
         lcl_Nuevo = False
         Call LimpiaDatos()
         Call CargaDatos(lcl_Indice)
-        Datos.Clear()
     End Sub
 
     Public ReadOnly Property Count() As Integer
@@ -430,8 +428,9 @@ Public Class clsTablaTABSU
     End Property
 
     ''' <summary>
-    ''' This rebuilds the connection string from the provider and data source alone, so any other
-    ''' key in the current string (user, password, database) is dropped.
+    ''' This rebuilds the connection string from the data source alone, so any other key in the
+    ''' current string (user, password, database) is dropped. The provider is only kept here, since
+    ''' SqlConnection rejects a Provider key.
     ''' </summary>
     Public Property ProveedorDeDatos() As String
         Get
@@ -441,14 +440,13 @@ Public Class clsTablaTABSU
             lcl_ProveedorDeDatos = value
             Dim oCnn As New System.Data.OleDb.OleDbConnectionStringBuilder
             oCnn.DataSource = lcl_DireccionDatos
-            oCnn.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = oCnn.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
     End Property
 
     ''' <summary>
-    ''' As with ProveedorDeDatos, only Provider and Data Source survive in the rebuilt string.
+    ''' As with ProveedorDeDatos, only Data Source survives in the rebuilt string.
     ''' </summary>
     Public Property DireccionDatos() As String
         Get
@@ -458,7 +456,6 @@ Public Class clsTablaTABSU
             lcl_DireccionDatos = value
             Dim oCnn As New System.Data.OleDb.OleDbConnectionStringBuilder
             oCnn.DataSource = lcl_DireccionDatos
-            oCnn.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = oCnn.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -483,7 +480,7 @@ Public Class clsTablaTABSU
     ''' BOF and EOF are left unchanged, so a later Move starts from the old position.
     ''' </summary>
     Public Function Buscar(ByVal sValorClave As String) As Integer
-        Dim oItems() As DataRow = Datos.Select("KOSU = '" & sValorClave & "'")
+        Dim oItems() As DataRow = Datos.Select("KOSU = '" & Replace(sValorClave, "'", "''") & "'")
         Buscar = oItems.Count
         If Buscar > 0 Then
             Call CargaDatos(Datos.Rows.IndexOf(oItems(0)))
@@ -495,7 +492,7 @@ Public Class clsTablaTABSU
     ''' expression.
     ''' </summary>
     Public Function Buscar(ByVal sValorClave As String, ByVal sCampo As String) As Integer
-        Dim oItems() As DataRow = Datos.Select("[" & sCampo & "] = '" & sValorClave & "'")
+        Dim oItems() As DataRow = Datos.Select("[" & sCampo & "] = '" & Replace(sValorClave, "'", "''") & "'")
         Buscar = oItems.Count
         If Buscar > 0 Then
             Call CargaDatos(Datos.Rows.IndexOf(oItems(0)))
@@ -603,8 +600,9 @@ Public Class clsTablaTABSU
         If Datos.Rows.Count = 0 Then
             Call RecargaDatosTabla()
             Call MoveFirst()
-        Else
-            ' The new row is appended locally so the grid matches the server without a round trip.
+        ElseIf Agregar > 0 Then
+            ' A row the server took is appended locally so the grid matches the server without a
+            ' round trip.
             Dim oFila As DataRow = Datos.NewRow()
             With oFila
                 .BeginEdit()
@@ -654,9 +652,10 @@ Public Class clsTablaTABSU
         End With
         oCmd.Dispose()
         oCon.Close()
-        ' The local copy is updated to match and then AcceptChanges is called, so the row is not
-        ' left marked as modified. The row with this KOSU must be present in Datos.
-        dr = Datos.Select("KOSU = '" & lcl_KOSU & "'")
+        ' When the server updated the row, the local copy is updated to match and then
+        ' AcceptChanges is called, so the row is not left marked as modified.
+        dr = Datos.Select("KOSU = '" & Replace(lcl_KOSU, "'", "''") & "'")
+        If Guardar = 0 Or dr.Length = 0 Then Exit Function
         dr(0).BeginEdit()
         dr(0)("EMPRESA") = lcl_EMPRESA
         dr(0)("KOSU") = lcl_KOSU
@@ -680,8 +679,8 @@ Public Class clsTablaTABSU
     End Function
 
     ''' <summary>
-    ''' Deletes by KOSU on the server and then removes the matching local row. lcl_Indice is not
-    ''' adjusted, so call a Move method afterwards to reload the fields.
+    ''' Deletes by KOSU on the server and, when it did, removes the matching local row. lcl_Indice
+    ''' is not adjusted, so call a Move method afterwards to reload the fields.
     ''' </summary>
     Public Function Eliminar() As Integer
         oCon.Open()
@@ -696,8 +695,8 @@ Public Class clsTablaTABSU
                 MsgBox(ex.Message)
                 Eliminar = False
             End Try
-            dr = Datos.Select("KOSU = '" & lcl_KOSU & "'")
-            Datos.Rows.Remove(dr(0))
+            dr = Datos.Select("KOSU = '" & Replace(lcl_KOSU, "'", "''") & "'")
+            If Eliminar > 0 And dr.Length > 0 Then Datos.Rows.Remove(dr(0))
         End With
         oCmd.Dispose()
         oCon.Close()
@@ -760,6 +759,8 @@ Public Class clsTablaTABSU
                     MsgBox(ex.Message)
                 End Try
         End Select
+        ' The parameters are released, so a later call can attach them again.
+        oCmd.SelectCommand.Parameters.Clear()
         oCmd.Dispose()
         oCon.Close()
     End Function

@@ -51,9 +51,6 @@ Public Class clsTablaULTIMOITEM
         lcl_Nuevo = False
         Call LimpiaDatos()
         Call CargaDatos(lcl_Indice)
-        ' The fields keep the values of the current row while the table is left empty, so Count
-        ' returns 0.
-        Datos.Clear()
 
     End Sub
 
@@ -94,7 +91,7 @@ Public Class clsTablaULTIMOITEM
 
     Public Sub CargaDatos(ByVal vIndice As Integer)
         Call LimpiaDatos()
-        If Datos.Rows.Count = 0 Or vIndice > Datos.Rows.Count Then Exit Sub
+        If Datos.Rows.Count = 0 Or vIndice >= Datos.Rows.Count Or vIndice < 0 Then Exit Sub
 
         ' Each field is loaded only when its column exists, so a free query with other columns
         ' leaves it cleared. DBNull becomes "" for text and 0 for STFI1.
@@ -246,11 +243,11 @@ Public Class clsTablaULTIMOITEM
         End Get
         Set(ByVal Value As String)
             lcl_ProveedorDeDatos = Value
-            ' This replaces the whole connection string with one holding only Provider and Data
-            ' Source. Any user, password or database keys set earlier are lost.
+            ' This replaces the whole connection string with one holding only Data Source. Any user,
+            ' password or database keys set earlier are lost. The provider is only kept in this
+            ' property, since SqlConnection rejects a Provider key.
             Dim cb As New System.Data.OleDb.OleDbConnectionStringBuilder
             cb.DataSource = lcl_DireccionDatos
-            cb.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = cb.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -262,11 +259,9 @@ Public Class clsTablaULTIMOITEM
         End Get
         Set(ByVal Value As String)
             lcl_DireccionDatos = Value
-            ' As with ProveedorDeDatos, only Provider and Data Source are kept in the rebuilt
-            ' string.
+            ' As with ProveedorDeDatos, only Data Source is kept in the rebuilt string.
             Dim cb As New System.Data.OleDb.OleDbConnectionStringBuilder
             cb.DataSource = lcl_DireccionDatos
-            cb.Provider = lcl_ProveedorDeDatos
             lcl_ConnectionString = cb.ConnectionString
             oCon.ConnectionString = lcl_ConnectionString
         End Set
@@ -285,7 +280,7 @@ Public Class clsTablaULTIMOITEM
         ' relativos a ella
         Dim vRegistrosHallados() As DataRow
 
-        vRegistrosHallados = Datos.Select("KOPRCT = '" & sValorClave & "'")
+        vRegistrosHallados = Datos.Select("KOPRCT = '" & Replace(sValorClave, "'", "''") & "'")
         ' Returns the number of matches and loads only the first one. The current index is not
         ' moved, and with no match the loaded fields stay as they were.
         Buscar = vRegistrosHallados.Count
@@ -302,7 +297,7 @@ Public Class clsTablaULTIMOITEM
         Dim vRegistrosHallados() As DataRow
 
         ' The column name is wrapped in brackets so names with spaces can be used.
-        vRegistrosHallados = Datos.Select("[" & sCampo & "] = '" & sValorClave & "'")
+        vRegistrosHallados = Datos.Select("[" & sCampo & "] = '" & Replace(sValorClave, "'", "''") & "'")
         Buscar = vRegistrosHallados.Count
         If Buscar > 0 Then
             Call CargaDatos(Datos.Rows.IndexOf(vRegistrosHallados(0)))
@@ -402,8 +397,9 @@ Public Class clsTablaULTIMOITEM
         oDat.Dispose()
         oCon.Close()
 
-        ' actualizar el datatable
-        oRegistro = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
+        ' actualizar el datatable, si la base lo actualizó
+        oRegistro = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
+        If i = 0 Or oRegistro.Length = 0 Then Return i
 
         oRegistro(0).BeginEdit()
         oRegistro(0).Item("KOPRCT") = lcl_KOPRCT
@@ -442,11 +438,10 @@ Public Class clsTablaULTIMOITEM
         End Try
 
 
-        ' The local row is removed even when the DELETE failed or affected 0 rows. Datos must hold
-        ' a row with this KOPRCT.
-        oRegistro = Datos.Select("KOPRCT = '" & lcl_KOPRCT & "'")
+        ' The local row is removed only when the DELETE removed it on the server.
+        oRegistro = Datos.Select("KOPRCT = '" & Replace(lcl_KOPRCT, "'", "''") & "'")
 
-        Datos.Rows.Remove(oRegistro(0))
+        If i > 0 And oRegistro.Length > 0 Then Datos.Rows.Remove(oRegistro(0))
 
 
         oDat.Dispose()
@@ -520,6 +515,8 @@ Public Class clsTablaULTIMOITEM
                     MsgBox(oException.Message)
                 End Try
         End Select
+        ' The parameters are released, so a later call can attach them again.
+        oDat.SelectCommand.Parameters.Clear()
         oDat.Dispose()
         oCon.Close()
 
@@ -556,14 +553,19 @@ Public Class clsTablaULTIMOITEM
         ' or FCV with TIPR 'FPN'. FEEMLI must fall in the half-open range from @FechaInicial up
         ' to, but not including, @FechaFinal. Each line is joined to its MAEST stock row by
         ' EMPRESA, branch and product, and only rows whose STFI1 is 0 are kept. WITH (NOLOCK)
-        ' reads MAEDDO without shared locks, so uncommitted lines can appear.
+        ' reads MAEDDO without shared locks, so uncommitted lines can appear. The three parameters
+        ' come from Parametros, as for EjecutaQry.
         oDat = New SqlDataAdapter("SELECT DISTINCT MAEDDO.KOPRCT, MAEDDO.NOKOPR, MAEST.STFI1, MAEDDO.SULIDO FROM MAEDDO WITH ( NOLOCK ) INNER JOIN MAEST ON MAEDDO.EMPRESA = MAEST.EMPRESA AND MAEDDO.SULIDO = MAEST.KOSU AND MAEDDO.KOPRCT = MAEST.KOPR WHERE (MAEDDO.SULIDO = @Sucursal ) AND (MAEDDO.TIDO IN ('BLV', 'FCV')) AND (MAEDDO.FEEMLI >= @FechaInicial) AND (MAEDDO.FEEMLI < @FechaFinal) AND (MAEST.STFI1 = 0)  AND MAEDDO.TIPR='FPN'", oCon)
+        For Each oReg As SqlParameter In lcl_Parametros
+            oDat.SelectCommand.Parameters.Add(oReg)
+        Next
 
         Datos.Clear()
         ' Fill opens the closed connection itself and closes it again. It returns the number of
         ' rows added, which becomes CantidadRegistros.
         lcl_CantidadRegistros = oDat.Fill(Datos)
 
+        oDat.SelectCommand.Parameters.Clear()
         oDat.Dispose()
         oCon.Close()
         ' After a reload, the index points at the first row, or at -1 when nothing was found.

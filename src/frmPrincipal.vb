@@ -172,7 +172,7 @@ Public Class frmPrincipal
             End With
 
 
-            With AppExcel.ActiveCell.Characters(Start:=11, Length:=Len(AppExcel.ActiveCell.Formula) - cmbSucursales.Text.Length).Font
+            With AppExcel.ActiveCell.Characters(Start:=11, Length:=Len(AppExcel.ActiveCell.Formula) - 10).Font
                 .Name = "Calibri"
                 .FontStyle = "Negrita"
                 .Size = 11
@@ -387,7 +387,7 @@ Public Class frmPrincipal
         End With
 
 
-        With AppExcel.ActiveCell.Characters(Start:=11, Length:=Len(AppExcel.ActiveCell.Formula) - cmbSucursales.Text.Length).Font
+        With AppExcel.ActiveCell.Characters(Start:=11, Length:=Len(AppExcel.ActiveCell.Formula) - 10).Font
             .Name = "Calibri"
             .FontStyle = "Negrita"
             .Size = 11

@@ -45,10 +45,51 @@ Public Class ReglasTests
                 oResultados.Add(oTabla.Datos.Rows(0)("KOSU"))
                 oResultados.Add(oTabla.EjecutaQry("SELECT * FROM NOEXISTE"))
                 oResultados.Add(oTabla.Count)
+                ' The same Parametros serve a second query, on a connection built from its parts.
+                oTabla.DireccionDatos = "127.0.0.1,8058"
+                oTabla.ProveedorDeDatos = "SQLOLEDB"
+                oTabla.ParametrosConexion = ";database=rd083bd02"
+                oTabla.Parametros.Add(New SqlClient.SqlParameter("@Kosu", "S02"))
+                oResultados.Add(oTabla.EjecutaQry("SELECT * FROM TABSU WHERE KOSU = @Kosu"))
+                oResultados.Add(oTabla.EjecutaQry("SELECT * FROM TABSU WHERE KOSU = @Kosu"))
             End Sub)
 
-        Assert.Equal(New Object() {1, 0, 1, "S02", 0, 0}, oResultados)
+        Assert.Equal(New Object() {1, 0, 1, "S02", 0, 0, 1, 1}, oResultados)
         ' Mono's SqlException repeats the server's message in its own Message.
         Assert.StartsWith("Table 'rd083bd02.NOEXISTE' doesn't exist", oSesion.Mensajes.Single())
+    End Sub
+
+    <Fact>
+    Public Sub TablaDelInforme_CargaConSusParametrosYSoloCambiaDatosConLaBase()
+        Sucursal("S01", "Norte")
+        Venta("S01", "P1", "Martillo", Today)
+        Venta("S01", "P2", "Clavo", Today)
+        Dim oTabla As New clsTablaULTIMOITEM
+        Dim oResultados As New List(Of Object)
+
+        Dim oSesion As New Sesion(
+            Sub()
+                oTabla.DireccionDatos = "127.0.0.1,8058"
+                oTabla.ProveedorDeDatos = "SQLOLEDB"
+                oTabla.ParametrosConexion = ";database=rd083bd02"
+                oTabla.Parametros.Add(New SqlClient.SqlParameter("@Sucursal", "S01"))
+                oTabla.Parametros.Add(New SqlClient.SqlParameter("@FechaInicial", Today))
+                oTabla.Parametros.Add(New SqlClient.SqlParameter("@FechaFinal", Today.AddDays(1)))
+                oTabla.RecargaDatosTabla()
+                oResultados.Add(oTabla.CantidadRegistros)
+                oResultados.Add(oTabla.EjecutaQry("SELECT KOPRCT, NOKOPR FROM MAEDDO WHERE SULIDO = @Sucursal"))
+                oResultados.Add(oTabla.EjecutaQry("SELECT KOPRCT, NOKOPR FROM MAEDDO WHERE SULIDO = @Sucursal"))
+                oTabla.Indice = oTabla.Count
+                oResultados.Add(oTabla.KOPRCT)
+                oTabla.MoveFirst()
+                oTabla.Cancelar()
+                oResultados.Add(oTabla.Count)
+                ' A product Datos does not hold; QUERY is no table of the database, so nothing is saved.
+                oTabla.KOPRCT = "P9"
+                oResultados.Add(oTabla.Guardar())
+                oResultados.Add(oTabla.Eliminar())
+            End Sub)
+
+        Assert.Equal(New Object() {2, 2, 2, "", 2, 0, 0}, oResultados)
     End Sub
 End Class

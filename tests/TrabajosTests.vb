@@ -26,12 +26,12 @@ Public Class TrabajosTests
     <Fact>
     Public Sub ElegirSucursal_GuardaSuCodigoParaElProximoInicio()
         Sucursal("S01", "Norte")
-        Sucursal("S02", "Sur")
+        Sucursal("S02", "O'Higgins")
 
         Dim oEleccion As New Sesion(Sub(f) Control(Of ComboBox)(f, "cmbSucursales").SelectedIndex = 1)
 
         Assert.Equal("S02", GetSetting("InfoSucursal", "Sucursal", "Codigo"))
-        Dim oInicio As New Sesion(Sub(f) Assert.Equal("Sur", Control(Of ComboBox)(f, "cmbSucursales").Text))
+        Dim oInicio As New Sesion(Sub(f) Assert.Equal("O'Higgins", Control(Of ComboBox)(f, "cmbSucursales").Text))
     End Sub
 
     <Fact>
@@ -108,8 +108,24 @@ Public Class TrabajosTests
                 oResultados.Add(oTabla.Eliminar())
                 oResultados.Add(Sql("SELECT COUNT(*) FROM TABSU"))
                 oResultados.Add(oTabla.Count)
+                ' What the server refuses (a code or name longer than its column) is not done in Datos either.
+                oTabla.NuevoRegistro()
+                oTabla.KOSU = New String("X"c, 60)
+                oResultados.Add(oTabla.Agregar())
+                oResultados.Add(oTabla.Count)
+                oTabla.MoveFirst()
+                oTabla.NOKOSU = New String("X"c, 60)
+                oResultados.Add(oTabla.Guardar())
+                oResultados.Add(oTabla.Datos.Rows(0)("NOKOSU"))
+                ' A row deleted on the server that Datos does not hold.
+                Sucursal("S02", "Sur")
+                oTabla.KOSU = "S02"
+                oResultados.Add(oTabla.Eliminar())
+                oResultados.Add(Sql("SELECT COUNT(*) FROM TABSU"))
+                oTabla.Cancelar()
+                oResultados.Add(oTabla.Count)
             End Sub)
 
-        Assert.Equal(New Object() {1, "Nueva", 1, "Cambiada", "Cambiada", 1, 1L, 1}, oResultados)
+        Assert.Equal(New Object() {1, "Nueva", 1, "Cambiada", "Cambiada", 1, 1L, 1, 0, 1, 0, "Norte", 1, 1L, 1}, oResultados)
     End Sub
 End Class
