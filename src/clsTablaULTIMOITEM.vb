@@ -373,7 +373,7 @@ Public Class clsTablaULTIMOITEM
         Dim oDat As SqlDataAdapter
         Dim oRegistro As DataRow()
         Dim i As Integer
-        Dim oExceptionI As System.Exception
+        Dim oException As System.Exception
 
         oCon.Open()
         oDat = New SqlDataAdapter("", oCon)
@@ -389,8 +389,8 @@ Public Class clsTablaULTIMOITEM
 
         Try
             i = oDat.UpdateCommand.ExecuteNonQuery
-        Catch oExceptionI
-            MsgBox(oExceptionI.Message)
+        Catch oException
+            MsgBox(oException.Message)
             i = 0
         End Try
 
@@ -457,7 +457,7 @@ Public Class clsTablaULTIMOITEM
         ' siempre y cuando se controlen los campos que se obtendrán, pues el datatable
         ' se actualizará con los devueltos
         Dim oDat As SqlDataAdapter
-        Dim oReg As SqlParameter
+        Dim oParam As SqlParameter
 
         ' Errors are shown in a message box and not thrown, so a failure returns 0, the same as no
         ' rows.
@@ -476,8 +476,8 @@ Public Class clsTablaULTIMOITEM
 
         ' Parameters from the Parametros collection are attached only to the select command. The
         ' insert, update and delete commands below are new SqlCommands without them.
-        For Each oReg In lcl_Parametros
-            oDat.SelectCommand.Parameters.Add(oReg)
+        For Each oParam In lcl_Parametros
+            oDat.SelectCommand.Parameters.Add(oParam)
         Next
 
         ' The command kind comes only from the first six characters, lowercased. Text starting
@@ -556,8 +556,8 @@ Public Class clsTablaULTIMOITEM
         ' reads MAEDDO without shared locks, so uncommitted lines can appear. The three parameters
         ' come from Parametros, as for EjecutaQry.
         oDat = New SqlDataAdapter("SELECT DISTINCT MAEDDO.KOPRCT, MAEDDO.NOKOPR, MAEST.STFI1, MAEDDO.SULIDO FROM MAEDDO WITH ( NOLOCK ) INNER JOIN MAEST ON MAEDDO.EMPRESA = MAEST.EMPRESA AND MAEDDO.SULIDO = MAEST.KOSU AND MAEDDO.KOPRCT = MAEST.KOPR WHERE (MAEDDO.SULIDO = @Sucursal ) AND (MAEDDO.TIDO IN ('BLV', 'FCV')) AND (MAEDDO.FEEMLI >= @FechaInicial) AND (MAEDDO.FEEMLI < @FechaFinal) AND (MAEST.STFI1 = 0)  AND MAEDDO.TIPR='FPN'", oCon)
-        For Each oReg As SqlParameter In lcl_Parametros
-            oDat.SelectCommand.Parameters.Add(oReg)
+        For Each oParam As SqlParameter In lcl_Parametros
+            oDat.SelectCommand.Parameters.Add(oParam)
         Next
 
         Datos.Clear()
@@ -592,13 +592,13 @@ Public Class clsTablaULTIMOITEM
     Private Function CorrigeDecimal(ByVal vOriginal As String) As String
 
 
-        Dim miNumeroDecimal As String
+        Dim miSeparadorDecimal As String
         Dim vCorregido As String = ""
 
-        miNumeroDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
+        miSeparadorDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
 
-        If Not miNumeroDecimal = "." Then
-            vCorregido = Replace(vOriginal, miNumeroDecimal, ".")
+        If Not miSeparadorDecimal = "." Then
+            vCorregido = Replace(vOriginal, miSeparadorDecimal, ".")
         Else
             vCorregido = vOriginal
         End If
@@ -610,14 +610,14 @@ Public Class clsTablaULTIMOITEM
     Private Function CorrigeDecimal(ByVal vOriginal As Single) As String
 
 
-        Dim miNumeroDecimal As String
+        Dim miSeparadorDecimal As String
         Dim vCorregido As String = ""
 
-        miNumeroDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
+        miSeparadorDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
 
-        If Not miNumeroDecimal = "." Then
+        If Not miSeparadorDecimal = "." Then
             vCorregido = vOriginal
-            vCorregido = Replace(vCorregido, miNumeroDecimal, ".")
+            vCorregido = Replace(vCorregido, miSeparadorDecimal, ".")
         Else
             vCorregido = vOriginal
         End If
@@ -629,14 +629,14 @@ Public Class clsTablaULTIMOITEM
     Private Function CorrigeDecimal(ByVal vOriginal As Double) As String
 
 
-        Dim miNumeroDecimal As String
+        Dim miSeparadorDecimal As String
         Dim vCorregido As String = ""
 
-        miNumeroDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
+        miSeparadorDecimal = My.Application.Culture.NumberFormat.NumberDecimalSeparator
 
-        If Not miNumeroDecimal = "." Then
+        If Not miSeparadorDecimal = "." Then
             vCorregido = vOriginal
-            vCorregido = Replace(vCorregido, miNumeroDecimal, ".")
+            vCorregido = Replace(vCorregido, miSeparadorDecimal, ".")
         Else
             vCorregido = vOriginal
         End If
