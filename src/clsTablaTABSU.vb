@@ -582,8 +582,8 @@ Public Class clsTablaTABSU
     ''' </summary>
     Public Function Agregar() As Integer
         oCon.Open()
-        Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
-        With oCmd
+        Dim oDat As New SqlClient.SqlDataAdapter("", oCon)
+        With oDat
             .InsertCommand = New SqlClient.SqlCommand("INSERT INTO TABSU (EMPRESA,KOSU,KOFUSU,NOKOSU,CISU,CMSU,DISU,FOSU,IVADIFSU,DEPARTAME,PROVINCIA,DISTRITO,URBANIZ,CODUBIGEO,DTSU,URSU)VALUES(@EMPRESA,@KOSU,@KOFUSU,@NOKOSU,@CISU,@CMSU,@DISU,@FOSU,@IVADIFSU,@DEPARTAME,@PROVINCIA,@DISTRITO,@URBANIZ,@CODUBIGEO,@DTSU,@URSU)", oCon)
             Call AgregaParametros(.InsertCommand)
             Try
@@ -593,7 +593,7 @@ Public Class clsTablaTABSU
                 Agregar = False
             End Try
         End With
-        oCmd.Dispose()
+        oDat.Dispose()
         oCon.Close()
         ' An empty Datos may never have been filled and so have no columns to build a row from. In
         ' that case the table is reloaded from the server and positioned on its first row.
@@ -639,8 +639,8 @@ Public Class clsTablaTABSU
     Public Function Guardar() As Integer
         oCon.Open()
         Dim dr() As DataRow
-        Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
-        With oCmd
+        Dim oDat As New SqlClient.SqlDataAdapter("", oCon)
+        With oDat
             .UpdateCommand = New SqlClient.SqlCommand("UPDATE TABSU SET TABSU.EMPRESA = @EMPRESA, TABSU.KOSU = @KOSU, TABSU.KOFUSU = @KOFUSU, TABSU.NOKOSU = @NOKOSU, TABSU.CISU = @CISU, TABSU.CMSU = @CMSU, TABSU.DISU = @DISU, TABSU.FOSU = @FOSU, TABSU.IVADIFSU = @IVADIFSU, TABSU.DEPARTAME = @DEPARTAME, TABSU.PROVINCIA = @PROVINCIA, TABSU.DISTRITO = @DISTRITO, TABSU.URBANIZ = @URBANIZ, TABSU.CODUBIGEO = @CODUBIGEO, TABSU.DTSU = @DTSU, TABSU.URSU = @URSU WHERE TABSU.KOSU = @KOSU", oCon)
             Call AgregaParametros(.UpdateCommand)
             Try
@@ -650,7 +650,7 @@ Public Class clsTablaTABSU
                 Guardar = False
             End Try
         End With
-        oCmd.Dispose()
+        oDat.Dispose()
         oCon.Close()
         ' When the server updated the row, the local copy is updated to match and then
         ' AcceptChanges is called, so the row is not left marked as modified.
@@ -685,8 +685,8 @@ Public Class clsTablaTABSU
     Public Function Eliminar() As Integer
         oCon.Open()
         Dim dr() As DataRow
-        Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
-        With oCmd
+        Dim oDat As New SqlClient.SqlDataAdapter("", oCon)
+        With oDat
             .DeleteCommand = New SqlClient.SqlCommand("DELETE FROM TABSU WHERE KOSU = @KOSU", oCon)
             .DeleteCommand.Parameters.AddWithValue("@KOSU", ValorTexto(lcl_KOSU))
             Try
@@ -698,7 +698,7 @@ Public Class clsTablaTABSU
             dr = Datos.Select("KOSU = '" & Replace(lcl_KOSU, "'", "''") & "'")
             If Eliminar > 0 And dr.Length > 0 Then Datos.Rows.Remove(dr(0))
         End With
-        oCmd.Dispose()
+        oDat.Dispose()
         oCon.Close()
     End Function
 
@@ -715,53 +715,53 @@ Public Class clsTablaTABSU
         End If
         oCon.Open()
         Dim oParam As SqlClient.SqlParameter
-        Dim oCmd As New SqlClient.SqlDataAdapter("", oCon)
+        Dim oDat As New SqlClient.SqlDataAdapter("", oCon)
         For Each oParam In lcl_Parametros
             ' Parametros only reach SELECT statements, because the other branches build new
             ' commands without them.
-            oCmd.SelectCommand.Parameters.Add(oParam)
+            oDat.SelectCommand.Parameters.Add(oParam)
         Next
         ' Dispatch is on the first six characters, lower-cased. Leading spaces, or statements such
         ' as EXEC or WITH, match no case and nothing runs.
         Select Case LCase(Left(StringQry, 6))
             Case "select"
-                oCmd.SelectCommand.CommandText = StringQry
+                oDat.SelectCommand.CommandText = StringQry
                 ' Rows.Clear keeps the existing columns. Fill adds any new columns from the query,
                 ' so the schema can grow across calls.
                 Datos.Rows.Clear()
                 Try
-                    EjecutaQry = oCmd.Fill(Datos)
+                    EjecutaQry = oDat.Fill(Datos)
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "insert"
-                oCmd.InsertCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oDat.InsertCommand = New SqlClient.SqlCommand(StringQry, oCon)
                 Try
-                    EjecutaQry = oCmd.InsertCommand.ExecuteNonQuery
+                    EjecutaQry = oDat.InsertCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "update"
-                oCmd.UpdateCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oDat.UpdateCommand = New SqlClient.SqlCommand(StringQry, oCon)
                 Try
-                    EjecutaQry = oCmd.UpdateCommand.ExecuteNonQuery
+                    EjecutaQry = oDat.UpdateCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
 
             Case "delete"
-                oCmd.DeleteCommand = New SqlClient.SqlCommand(StringQry, oCon)
+                oDat.DeleteCommand = New SqlClient.SqlCommand(StringQry, oCon)
                 Try
-                    EjecutaQry = oCmd.DeleteCommand.ExecuteNonQuery
+                    EjecutaQry = oDat.DeleteCommand.ExecuteNonQuery
                 Catch ex As Exception
                     MsgBox(ex.Message)
                 End Try
         End Select
         ' The parameters are released, so a later call can attach them again.
-        oCmd.SelectCommand.Parameters.Clear()
-        oCmd.Dispose()
+        oDat.SelectCommand.Parameters.Clear()
+        oDat.Dispose()
         oCon.Close()
     End Function
 
@@ -792,10 +792,10 @@ Public Class clsTablaTABSU
             lcl_ParametrosConexion = ""
             oCon.ConnectionString = lcl_ConnectionString
         End If
-        Dim oCmd As New SqlClient.SqlDataAdapter("SELECT * FROM TABSU WHERE KOSU != 'VC'", oCon)
+        Dim oDat As New SqlClient.SqlDataAdapter("SELECT * FROM TABSU WHERE KOSU != 'VC'", oCon)
         Datos.Clear()
-        lcl_CantidadRegistros = oCmd.Fill(Datos)
-        oCmd.Dispose()
+        lcl_CantidadRegistros = oDat.Fill(Datos)
+        oDat.Dispose()
         oCon.Close()
         If Datos.Rows.Count > 0 Then
             lcl_Indice = 0
