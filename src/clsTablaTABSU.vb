@@ -95,9 +95,9 @@ Public Class clsTablaTABSU
         End Get
     End Property
 
-    Public ReadOnly Property [EOF]() As Boolean
+    Public ReadOnly Property EOF() As Boolean
         Get
-            [EOF] = lcl_EOF
+            EOF = lcl_EOF
         End Get
     End Property
 
@@ -590,7 +590,7 @@ Public Class clsTablaTABSU
                 Agregar = .InsertCommand.ExecuteNonQuery
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Agregar = False
+                Agregar = 0
             End Try
         End With
         oDat.Dispose()
@@ -647,7 +647,7 @@ Public Class clsTablaTABSU
                 Guardar = .UpdateCommand.ExecuteNonQuery
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Guardar = False
+                Guardar = 0
             End Try
         End With
         oDat.Dispose()
@@ -693,7 +693,7 @@ Public Class clsTablaTABSU
                 Eliminar = .DeleteCommand.ExecuteNonQuery
             Catch ex As Exception
                 MsgBox(ex.Message)
-                Eliminar = False
+                Eliminar = 0
             End Try
             dr = Datos.Select("KOSU = '" & Replace(lcl_KOSU, "'", "''") & "'")
             If Eliminar > 0 And dr.Length > 0 Then Datos.Rows.Remove(dr(0))
